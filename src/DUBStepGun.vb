@@ -70,6 +70,55 @@ Public Class DUBStepGun
     Shared width_Coef As Double
     Shared height_Coef As Double
 
+    Public Sub New()
+        ' The timers below count down by 10 per tick.
+        Interval = 10
+
+        hkActivate = [Enum].Parse(GetType(Keys), settingsGetString("hkActivate", "Keys", "F9"))
+        hkShootMode = [Enum].Parse(GetType(Keys), settingsGetString("hkShootMode", "Keys", "F10"))
+        bAudioFix = CBool(settingsGetString("bAudioFix", "Settings", "False"))
+        sGunModel = settingsGetString("sGunModel", "Settings", "w_pumpshot")
+        bUseCustomRes = CBool(settingsGetString("bUseCustomRes", "Resolution", "False"))
+        custom_width = CShort(settingsGetString("custom_width", "Resolution", "1680"))
+        custom_height = CShort(settingsGetString("custom_height", "Resolution", "1050"))
+
+        ' Messages are laid out for 1680 x 1050 and scaled to the screen, or to the custom size.
+        If bUseCustomRes Then
+            width_Coef = custom_width / 1680
+            height_Coef = custom_height / 1050
+        Else
+            width_Coef = Game.Resolution.Width / 1680
+            height_Coef = Game.Resolution.Height / 1050
+        End If
+
+        DUBSters = New List(Of tDUBster)
+        coronas = New List(Of TCoronas)
+        OH = New ObjectsHandler
+        myCam = New Camera
+
+        Dim songFile As String = Path.Combine("scripts", "DUBStepGun.wav")
+        sound = New NAudioPlayer(songFile)
+        soundFix = New SoundPlayer(songFile)
+
+        animSet = New AnimationSet("amb@dance")
+        animSetGlock = New AnimationSet("gun@glock")
+        animSetRifle = New AnimationSet("gun@rifle")
+
+        ' The gun and the grenade stay hidden until the gun is equipped.
+        mGunModel = New Model(sGunModel)
+        DUBStepWeapon = World.CreateObject(mGunModel, Player.Character.Position)
+        OH.hideObject(DUBStepWeapon)
+        tgrenade = World.CreateObject(New Model("w_grenade"), Player.Character.Position)
+        OH.hideObject(tgrenade)
+
+        AddHandler Tick, AddressOf general_tick
+        AddHandler MyBase.KeyDown, AddressOf keyDown
+        AddHandler MyBase.KeyUp, AddressOf keyUp
+        AddHandler PerFrameDrawing, AddressOf GraphicsEventHandler
+        AddHandler ConsoleCommand, AddressOf console_CMD
+        BindScriptCommand("mainMenuShow", AddressOf mainMenuShow)
+    End Sub
+
 #Region "simple and stupid stuff "
     Private Shared dance_1 As String = "dance1"
     Private Shared dance_2 As String = "dance2"
