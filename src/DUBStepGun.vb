@@ -636,7 +636,7 @@ Public Class DUBStepGun
         DisplayMessage.Tick(e)
     End Sub
     Public Shared Sub drawTextWithEffect(e As GraphicsEventArgs, text As String, x As Double, y As Double)
-        e.Graphics.DrawRectangle(840 * height_Coef, (y + 11) * height_Coef, 1680 * width_Coef, 29 * height_Coef, Color.FromArgb(100, 0, 0, 0))
+        e.Graphics.DrawRectangle(840 * width_Coef, (y + 11) * height_Coef, 1680 * width_Coef, 29 * height_Coef, Color.FromArgb(100, 0, 0, 0))
 
         ' The red copy is drawn 2 units offset and first, so the light-blue text sits on top of
         ' it.
@@ -742,8 +742,8 @@ Public Class DUBStepGun
         Private timePushDown As Double = 0
 
         Public Sub New(iniPos As Vector3, dir As Vector3)
-            ' coronaDir still holds its default zero vector here, so the corona starts exactly at
-            ' iniPos.
+            ' The corona starts 2 units along the shot direction and drifts on along it.
+            coronaDir = dir
             coronaPos = iniPos + coronaDir * 2
             coronaLight.Color = Color.FromArgb(255, cRValue, cGValue, cBValue)
             coronaLight.Position = coronaPos
@@ -1024,7 +1024,7 @@ Public Class DUBStepGun
             If bDisplay AndAlso sMsg.Length > 0 AndAlso timeCount < time Then
                 ' Counts 20 per graphics frame, so the default 3000 lasts 150 frames.
                 timeCount += 20
-                drawTextWithEffect(e, sMsg, x * height_Coef, 950)
+                drawTextWithEffect(e, sMsg, x, 950)
             End If
         End Sub
 
