@@ -81,7 +81,7 @@ Public Class Host
     End Function
 
     Private Shared Function Anim(p As Ped) As String
-        If p.Animation.Name = "" Then Return "none"
+        If Not p.Animation.isPlaying(New AnimationSet(p.Animation.SetName), p.Animation.Name) Then Return "none"
         Return p.Animation.SetName & " " & p.Animation.Name
     End Function
 End Class
