@@ -134,9 +134,7 @@ Namespace GTA
 
         ''' <summary>An offset in the ped's own frame (X right, Y front) turned into a world place.</summary>
         Public Function GetOffsetPosition(offset As Vector3) As Vector3
-            Dim radians As Double = Heading * Math.PI / 180
-            Return Position + New Vector3(CSng(offset.X * Math.Cos(radians) - offset.Y * Math.Sin(radians)),
-                                          CSng(offset.X * Math.Sin(radians) + offset.Y * Math.Cos(radians)), offset.Z)
+            Return Position + Helper.HeadingToDirection(Heading - 90) * offset.X + Direction * offset.Y + Vector3.WorldUp * offset.Z
         End Function
 
         Public Shared Operator =(a As Ped, b As Ped) As Boolean
