@@ -54,13 +54,14 @@ Public Class JobTests
     <Fact>
     Public Sub NormalFire_CatchesWhatIsNearOrOnTheAimLine()
         Dim host As Host = Start(AudioFix, "ped 0 5 0", "ped 0 20 0", "ped 10 20 0", "vehicle 3 3 0", "key F9", "tick 100", "key LButton", "tick 10")
-        Assert.Contains("anim amb@dance", Row(Run(host, "show"), "ped 1 "))
-        Assert.Contains("speed 0.20", Row(Run(host, "show"), "ped 1 "))
+        Dim show As String = Run(host, "show")
+        Assert.Contains("anim amb@dance", Row(show, "ped 1 "))
+        Assert.Contains("speed 0.20", Row(show, "ped 1 "))
         ' The corona starts 2 units down the shot and drifts along it: it reaches ped 2, 20 units
         ' away, on the 11th tick, where a pull alone takes 22.
         Assert.Contains("pushes 1", Row(Run(host, "tick 1", "show"), "ped 2 "))
 
-        Dim show As String = Run(host, "tick 59", "show")
+        show = Run(host, "tick 59", "show")
         Assert.Contains("anim amb@dance", Row(show, "ped 1 "))
         Assert.DoesNotContain("speed 0.20", Row(show, "ped 1 "))
         Assert.Contains("anim amb@dance", Row(show, "ped 2 "))
