@@ -27,7 +27,7 @@ Public Class DUBStepGun
     Dim soundFix As SoundPlayer
     Dim timePLayingMusic As Double
     Dim timeStopSong As Double
-    Dim stopSoundAux As Double
+    Dim songVolume As Double
     Dim bRestoreSound As Boolean
     Dim bPlayingSong As Boolean
     Dim bWasPlayingSong As Boolean
@@ -355,12 +355,12 @@ Public Class DUBStepGun
                 timePLayingMusic = 1000
             End If
             If Not bAudioFix AndAlso Not bPlayingSong Then
-                ' play() does nothing at volume 0, and the fade-out can leave stopSoundAux at 0,
+                ' play() does nothing at volume 0, and the fade-out can leave songVolume at 0,
                 ' so the volume is raised to at least 0.2 first.
-                If stopSoundAux < 0.2 Then
-                    stopSoundAux = 0.2
+                If songVolume < 0.2 Then
+                    songVolume = 0.2
                 End If
-                sound.volume(stopSoundAux)
+                sound.volume(songVolume)
                 sound.play()
                 bPlayingSong = True
                 bWasPlayingSong = True
@@ -465,10 +465,10 @@ Public Class DUBStepGun
                 Next
             End If
             ' The volume fades in by 0.1 per tick up to 0.5, so it takes five ticks from silence.
-            If stopSoundAux < 0.5 Then
-                stopSoundAux = stopSoundAux + 0.1
+            If songVolume < 0.5 Then
+                songVolume = songVolume + 0.1
                 If bPlayingSong Then
-                    sound.volume(stopSoundAux)
+                    sound.volume(songVolume)
                 End If
             End If
 
@@ -525,15 +525,15 @@ Public Class DUBStepGun
                 End If
             End If
             If timeStopSong <= 0 Then
-                If stopSoundAux > 0 Then
+                If songVolume > 0 Then
                     ' Fade-out is 0.01 per tick, so from 0.5 it reaches silence in 50 ticks.
-                    stopSoundAux = stopSoundAux - 0.01
-                    If stopSoundAux < 0 Then
-                        stopSoundAux = 0
+                    songVolume = songVolume - 0.01
+                    If songVolume < 0 Then
+                        songVolume = 0
                     End If
-                    sound.volume(stopSoundAux)
+                    sound.volume(songVolume)
                     ' The clamp above makes an exact comparison with 0 reliable.
-                    If stopSoundAux = 0 Then
+                    If songVolume = 0 Then
                         For k As Short = DUBSters.Count - 1 To 0 Step -1
                             If Exists(DUBSters(k).p) Then
                                 DUBSters(k).p.Task.ClearAllImmediately()
