@@ -450,8 +450,7 @@ Public Class DUBStepGun
         End If
 
         If timePLayingMusic > 0 Then
-            ' This counter drops by a fixed 10, not by Interval like the other timers.
-            timePLayingMusic -= 10
+            timePLayingMusic -= Interval
         End If
 
 
