@@ -866,7 +866,7 @@ Public Class DUBStepGun
                         Case Is < 40
                             v.ApplyForce(Vector3.WorldUp * CType(0.25 + TRandom.NextDouble(), Single), Vector3.RelativeRight + Vector3.WorldUp)
                         Case Else
-                            v.ApplyForce(Vector3.WorldUp * CType(TRandom.Next(2, 5), Single))
+                            v.ApplyForce(Vector3.WorldUp * TRandom.Next(2, 5))
                     End Select
 
                     v.ApplyForce(Vector3.WorldUp, Vector3.WorldUp)
