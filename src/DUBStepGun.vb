@@ -55,7 +55,7 @@ Public Class DUBStepGun
     Private OH As ObjectsHandler
 #End Region
 
-    Private Overloads Function settingsGetString(sOption As String, sCategory As String, sDefault As String) As String
+    Private Function settingsGetString(sOption As String, sCategory As String, sDefault As String) As String
         ' A stored value equal to the sentinel counts as missing, so the default is written back
         ' first. The value is then read again, so the caller always gets what settings now holds.
         If settings.GetValueString(sOption, sCategory, "-666.666.666") = "-666.666.666" Then
